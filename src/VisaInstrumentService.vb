@@ -34,7 +34,7 @@ Public Class VisaInstrumentService
     Public Function FindInstruments() As String()
         ' The pattern "?*" matches every resource. A Nothing result becomes an empty array, so
         ' callers can rely on Length.
-        Dim resources As String() = DirectCast(_resourceManager.FindRsrc("?*"), String())
+        Dim resources As String() = _resourceManager.FindRsrc("?*")
 
         If resources Is Nothing Then
             Return New String() {}
